@@ -4,7 +4,7 @@
 set -e
 cd "$(dirname "$0")"
 port=${1:-8080}
-command -v fastcgi-mono-server4 nginx >/dev/null || {
+command -v fastcgi-mono-server4 >/dev/null && command -v nginx >/dev/null || {
     apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y mono-devel mono-fastcgi-server4 nginx-light
 }
 npm ci && npm run build
