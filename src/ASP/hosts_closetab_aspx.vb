@@ -13,7 +13,7 @@ Namespace ASP
         ''' application domain, by the first instance constructed.
         ''' </summary>
         Private Shared initialized As Boolean
-        Private Shared fileDependencies As Object
+        Private Shared wrappedFileDependencies As Object
 
         <DebuggerNonUserCode()>
         Public Sub New()
@@ -22,7 +22,7 @@ Namespace ASP
                 Dim dependencies(1) As String
                 dependencies(0) = "~/hosts/closetab.aspx"
                 dependencies(1) = "~/hosts/closetab.aspx.vb"
-                fileDependencies = GetWrappedFileDependencies(dependencies)
+                wrappedFileDependencies = GetWrappedFileDependencies(dependencies)
                 initialized = True
             End If
             ' Sits outside the initialized check because it applies to the current request, not to
@@ -162,7 +162,7 @@ Namespace ASP
             MyBase.FrameworkInitialize()
             BuildControlTree(Me)
             ' An edit to either file listed in the constructor invalidates this page.
-            AddWrappedFileDependencies(fileDependencies)
+            AddWrappedFileDependencies(wrappedFileDependencies)
             ' Turns on request validation, so QueryString, Form and Cookies are checked when first
             ' read, including the QueryString read in Page_Load.
             Request.ValidateInput()
